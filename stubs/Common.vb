@@ -34,31 +34,22 @@ Namespace Global.DataPLAN_SDK.Data
                 MyBase.New(Builder)
             End Sub
 
-            Public Property IdFeature As Long
+            Public ReadOnly Property IdFeature As Long
                 Get
                     Return Me("IdFeature")
                 End Get
-                Set(ByVal Value As Long)
-                    Me("IdFeature") = Value
-                End Set
             End Property
 
-            Public Property IdType As Long
+            Public ReadOnly Property IdType As Long
                 Get
                     Return Me("IdType")
                 End Get
-                Set(ByVal Value As Long)
-                    Me("IdType") = Value
-                End Set
             End Property
 
-            Public Property FeatureValue As String
+            Public ReadOnly Property FeatureValue As String
                 Get
                     Return Me("FeatureValue")
                 End Get
-                Set(ByVal Value As String)
-                    Me("FeatureValue") = Value
-                End Set
             End Property
         End Class
 
