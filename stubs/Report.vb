@@ -17,7 +17,7 @@ Namespace Global.DataPLAN_SDK.Rules
         Public Sub Preview(ByVal EntityNameParent As String, ByVal EntityName As String, ByVal ReportName As String,
                            ByVal DataSources As List(Of DataSourceObject), ByVal Description As String, ByVal MdiParent As Form)
             Dim Rdl = XDocument.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ReportName))
-            Dim Child As New Form With {.Text = Description, .MdiParent = MdiParent}
+            Dim Child As New Form With {.Text = Description, .MdiParent = MdiParent, .WindowState = FormWindowState.Maximized}
             For Each DataSet In Rdl.Descendants.Where(Function(E) E.Name.LocalName = "DataSet")
                 Dim Name As String = DataSet.@Name
                 Dim Source = DataSources.FirstOrDefault(Function(D) D.Name = Name)
