@@ -31,12 +31,12 @@ Partial Public Module Entity
         Dim oRow As DataRow = DT.Rows(0)
 
         'Controllo sul Codice Fiscale
-        If (oRow(DT.FiscalCodeColumn) = String.Empty) Then
+        If (oRow(DT.FiscalCodeColumn).ToString = String.Empty) Then
             Throw New Exception("E' necessario inserire il codice fiscale.")
         End If
 
         'Controllo sul Name
-        If (oRow(DT.NameColumn) = String.Empty) Then
+        If (oRow(DT.NameColumn).ToString = String.Empty) Then
             Throw New Exception("E' necessario inserire almeno il nome.")
         End If
 
@@ -398,9 +398,9 @@ Partial Public Module Entity
 
                     For Each DRW_F As Feature_Entity_DefaultRow In filter.Feature.Rows
                         ' Attributes of IdType 5 match as a substring using the DataTable '*'
-                        ' wildcard. Other types need the exact value, and types other than 5
-                        ' with an empty value add no condition.
-                        If DRW_F.IdType = 5 Then
+                        ' wildcard. Other types need the exact value, and an empty value adds
+                        ' no condition.
+                        If DRW_F.IdType = 5 AndAlso DRW_F.FeatureValue <> String.Empty Then
                             Condition = DT_Feature_Entity.FeatureValueColumn.Caption & " Like '*" & SqlText(DRW_F.FeatureValue) & "*'"
                         ElseIf DRW_F.FeatureValue <> String.Empty Then
                             Condition = DT_Feature_Entity.FeatureValueColumn.Caption & "='" & SqlText(DRW_F.FeatureValue) & "'"

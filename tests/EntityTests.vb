@@ -65,7 +65,10 @@ Public Class EntityTests
         Assert.Equal({1L, 2L}, New Entity.SearchFilter().Feature.Rows.Cast(Of Feature_Entity_DefaultRow).Select(Function(Row) Row.IdFeature))
         Assert.Equal({IdA, IdB}, Ids(Entity.GetList(New Entity.SearchFilter)))
         Assert.Equal({IdA}, Ids(Entity.GetList(New Entity.SearchFilter With {.Feature = Attributes("scuro")})))
-        Assert.Equal({IdB}, Ids(Entity.GetList(New Entity.SearchFilter With {.Feature = Attributes("", "8")})))
+        Dim OnlySecond = Attributes("", "8")
+        OnlySecond.Rows.RemoveAt(0)
+        Dim IdC = Entity.AddNew(Program.Record("Verdi", "VRDGPP", "", 0), OnlySecond)
+        Assert.Equal({IdB, IdC}, Ids(Entity.GetList(New Entity.SearchFilter With {.Feature = Attributes("", "8")})))
         Assert.Empty(Entity.GetList(New Entity.SearchFilter With {.Feature = Attributes("scuro", "8")}).Rows)
     End Sub
 
