@@ -40,8 +40,6 @@ Partial Public Module Entity
             Throw New Exception("E' necessario inserire almeno il nome.")
         End If
 
-        oRow = Nothing
-
     End Sub
 
     ''' <summary>
@@ -114,9 +112,7 @@ Partial Public Module Entity
             End If
 
             Dim Id As Long = DT_M.Rows(0).Item(DT_M.IdColumn)
-            Dim DT_OLD As New EntityDataTable
-
-            DT_OLD = Rules.Entity.GetSingle(Id, CommandConnection)
+            Dim DT_OLD As EntityDataTable = Rules.Entity.GetSingle(Id, CommandConnection)
 
             ' Values are copied onto the freshly loaded row by caption, and cmdModify writes
             ' that row.
@@ -168,10 +164,8 @@ Partial Public Module Entity
             End If
 
             'Cambia lo stato
-            Dim DT As New EntityDataTable
-
             'Riprende tutti i dati e poi setta solo i valori che gli interessano
-            DT = GetSingle(Id, CommandConnection)
+            Dim DT As EntityDataTable = GetSingle(Id, CommandConnection)
             DT.Rows(0).Item(DT.IsTrashedColumn) = True
             cmdModify(DT, CommandConnection)
 
@@ -210,10 +204,8 @@ Partial Public Module Entity
             End If
 
             'Cambia lo stato
-            Dim DT As New EntityDataTable
-
             'Riprende tutti i dati e poi setta solo i valori che gli interessano
-            DT = GetSingle(Id, CommandConnection)
+            Dim DT As EntityDataTable = GetSingle(Id, CommandConnection)
             DT.Rows(0).Item(DT.IsTrashedColumn) = False
             cmdModify(DT, CommandConnection)
 
